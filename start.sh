@@ -14,7 +14,7 @@ run=$(mktemp -d)
 pids=""
 trap 'kill $pids 2>/dev/null || true; wait; rm -rf "$run"' EXIT
 trap 'exit 130' INT TERM
-export MONO_IOMAP=all
+export MONO_IOMAP=all MONO_TRACE_LISTENER=Console.Error
 
 mariadb-install-db --no-defaults --datadir="$run/db" --user=root >/dev/null
 mariadbd --no-defaults --datadir="$run/db" --user=root --bind-address=127.0.0.1 --port=3306 --socket="$run/db.sock" >"$run/db.log" 2>&1 &
@@ -28,7 +28,7 @@ $sql pos < db/schema.sql
 if [ "${1:-}" = test ]; then $sql pos < tests/data.sql; fi
 
 dotnet build src/App.vbproj -v q -nologo
-fastcgi-mono-server4 /applications=/:"$PWD/src" /socket=tcp:127.0.0.1:9001 >"$run/fastcgi.log" 2>&1 &
+fastcgi-mono-server4 /applications=/:"$PWD/src" /socket=tcp:127.0.0.1:9001 >"$run/fastcgi.log" &
 pids="$pids $!"
 cat > "$run/nginx.conf" <<CONF
 daemon off;

@@ -9,6 +9,7 @@ Namespace ClsWebInventory
     Public Class Vendor_Data
         Public VendorCode As String
         Public VendorName As String
+        Public VendorAddress1 As String
         Public VendorAddress2 As String
         Public VendorCity As String
         Public VendorProvinceName As String
@@ -74,7 +75,7 @@ Namespace ClsWebInventory
             Dim rows As DataRowCollection = Found(objDB, objCnn, "Vendor " & vendorID, resultText, "SELECT v.*, IFNULL(p.ProvinceName, '') AS ProvinceName FROM vendors v LEFT JOIN provinces p ON p.ProvinceID = v.ProvinceID AND p.LangID = @p1 WHERE v.VendorID = @p0", vendorID, langID)
             If rows Is Nothing Then Return False
             Dim r As DataRow = rows(0)
-            venData = New Vendor_Data With {.VendorCode = r("VendorCode"), .VendorName = r("VendorName"), .VendorAddress2 = r("VendorAddress2"),
+            venData = New Vendor_Data With {.VendorCode = r("VendorCode"), .VendorName = r("VendorName"), .VendorAddress1 = r("VendorAddress1"), .VendorAddress2 = r("VendorAddress2"),
                 .VendorCity = r("VendorCity"), .VendorProvinceName = r("ProvinceName"), .VendorZipCode = r("VendorZipCode"), .VendorTelephone = r("VendorTelephone"),
                 .VendorFax = r("VendorFax"), .VendorTermOfPayment = r("VendorTermOfPayment"), .VendorCreditDay = r("VendorCreditDay")}
             Return True

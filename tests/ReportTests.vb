@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Net
 Imports NUnit.Framework
 Imports POSMySQL.POSControl
-Imports POSInventoryPOROModule
 Imports ClsWebInventory
 
 ' Run by "bash start.sh test", which serves the page on tests/data.sql.
@@ -25,11 +24,16 @@ Public Class ReportTests
     <Test>
     Public Sub ReportAnswersTheDocumentAsPdfInEnglishAndThai()
         Dim english As String = ReportText(1, 1)
+        Dim objDB As New CDBUtil
+        Dim objCnn = objDB.EstablishConnection()
+        Dim connections As Func(Of Object) = Function() objDB.List("SELECT COUNT(*) FROM information_schema.PROCESSLIST", objCnn).Rows(0)(0)
+        Dim before = connections()
         For Each expected As String In {"CRTransferWithCostDocument-EN", "TR-0001", "Jasmine rice", "Fish sauce", "InventoryName: Central Kitchen", "ToInventoryName: Silom Branch",
-                "Somchai", "Rakdee", "MaterialNetPrice: 107", "SubTotal: 455", "NetPrice: 450", "TotalVAT: 29.9", "GrandTotal: 457", "สี่ร้อยห้าสิบเจ็ดบาทถ้วน", "Siam Foods Co., Ltd."}
+                "Somchai", "Rakdee", "MaterialNetPrice: 350", "MaterialNetPrice: 107", "SubTotal: 455", "NetPrice: 450", "TotalVAT: 29.9", "GrandTotal: 457", "สี่ร้อยห้าสิบเจ็ดบาทถ้วน", "Siam Foods Co., Ltd."}
             StringAssert.Contains(expected, english)
         Next
         Dim thai As String = ReportText(2, 1)
+        Assert.AreEqual(before, connections(), "the page closes its connection")
         For Each expected As String In {"CRTransferWithCostDocument-TH", "TR-0001", "DocumentTypeName: ใบโอนสินค้า", "Weekly stock(Document Status : กำลังดำเนินการ)", "Fish sauce", "GrandTotal: 457"}
             StringAssert.Contains(expected, thai)
         Next
@@ -38,6 +42,7 @@ Public Class ReportTests
     <Test>
     Public Sub ReportAnswersNoPdfForAnUnknownDocument()
         Assert.IsNull(ReportText(1, 99))
+        StringAssert.Contains("Document 99 of shop 1 not found", New WebClient().DownloadString(PageUrl & "&LangID=1&DocumentID=99"))
     End Sub
 
     <Test>
@@ -48,23 +53,6 @@ Public Class ReportTests
         For Each amount As Decimal In cases.Keys
             Assert.AreEqual(cases(amount), pRoMiSeUtil.pRoMiSeUtil.ConvertMoneyToAlphabet(amount), amount.ToString())
         Next
-    End Sub
-
-    <Test>
-    Public Sub LoadDocumentDetailSumsTheLinesAndFailsForAMissingDocument()
-        Dim objDB As New CDBUtil
-        Dim inventory As New POSInventoryPOROModule.POSInventoryPOROModule(objDB, objDB.EstablishConnection(), 1, 1, 1)
-        Dim doc As Document_Data = Nothing
-        Dim resultText As String = ""
-        Assert.IsTrue(inventory.LoadDocumentDetail(1, 1, False, 0, 0, doc, resultText))
-        Assert.AreEqual("Transfer", doc.DocumentTypeName)
-        Assert.AreEqual(Date.MinValue, doc.ApproveDate)
-        Assert.AreEqual({350D, 100D}, {doc.DocDetailList(0).MaterialNetPrice, doc.DocDetailList(1).MaterialNetPrice})
-        With doc.DocSummary
-            Assert.AreEqual({455D, 5D, 450D, 29.9D, 457D}, {.SubTotal, .Discount, .NetPrice, .TotalVAT, .GrandTotal})
-        End With
-        Assert.IsFalse(inventory.LoadDocumentDetail(99, 1, False, 0, 0, doc, resultText))
-        StringAssert.Contains("not found", resultText)
     End Sub
 
     <Test>

@@ -4,7 +4,7 @@ INSERT INTO companies VALUES (1, 'Siam Foods Co., Ltd.', '99 Sukhumvit Rd.', 'Kh
 INSERT INTO inventories VALUES (1, 'Central Kitchen', 1), (2, 'Silom Branch', 1);
 INSERT INTO staffs VALUES (1, 'Somchai', 'Jaidee'), (2, 'Suda', 'Rakdee');
 INSERT INTO staffroleinventories VALUES (1, 1), (1, 2);
-INSERT INTO vendors VALUES (1, 'V001', 'Fresh Supply', '12 Rama IV', 'Pathum Wan', 1, '10330', '02-333-4444', '02-333-4445', 2, 30);
+INSERT INTO vendors VALUES (1, 'V001', 'Fresh Supply', '12 Rama IV', 'Wang Mai', 'Pathum Wan', 1, '10330', '02-333-4444', '02-333-4445', 2, 30);
 INSERT INTO documenttypes VALUES (3, 1, 'Transfer'), (3, 2, 'ใบโอนสินค้า');
 INSERT INTO materials VALUES (1, 'M001', 'Jasmine rice'), (2, 'M002', 'Fish sauce');
 INSERT INTO units VALUES (1, 'kg'), (2, 'bottle');

@@ -20,6 +20,7 @@ End Namespace
 
 Namespace CrystalDecisions.CrystalReports.Engine
     Public Class ReportDocument
+        Implements IDisposable
         Private fileName As String
         Private dataSource As DataSet
 
@@ -30,6 +31,10 @@ Namespace CrystalDecisions.CrystalReports.Engine
 
         Public Sub SetDataSource(ByVal dataSet As DataSet)
             dataSource = dataSet
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            dataSource = Nothing
         End Sub
 
         Public Sub ExportToHttpResponse(ByVal formatType As CrystalDecisions.Shared.ExportFormatType, ByVal response As HttpResponse, ByVal asAttachment As Boolean, ByVal attachmentName As String)

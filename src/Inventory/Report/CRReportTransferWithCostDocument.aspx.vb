@@ -47,7 +47,7 @@ Partial Class Inventory_Report_CRReportTransferWithCostDocument
 
 #Region "Event"
     Protected Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
-        If (Request.QueryString("LangID") = 1) Then
+        If (Request.QueryString("LangID") <> 2) Then
             If Request.QueryString("viewRPT") = 1 Then
                 crPath = Server.MapPath("..\Report\CRTransferWithCostDocument-EN.rpt")
             Else
@@ -95,16 +95,23 @@ Partial Class Inventory_Report_CRReportTransferWithCostDocument
                 Dim CrDS As DataSet
                 CrDS = GenarateDataset()
 
-                Dim rpt As New CrystalDecisions.CrystalReports.Engine.ReportDocument()
-                Me.CrReport.Visible = False
-                rpt.Load(crPath)
-                rpt.SetDataSource(CrDS)
+                Using rpt As New CrystalDecisions.CrystalReports.Engine.ReportDocument()
+                    Me.CrReport.Visible = False
+                    rpt.Load(crPath)
+                    rpt.SetDataSource(CrDS)
 
 
-                rpt.ExportToHttpResponse(CrystalDecisions.Shared.ExportFormatType.PortableDocFormat, Response, False, "Document")
+                    rpt.ExportToHttpResponse(CrystalDecisions.Shared.ExportFormatType.PortableDocFormat, Response, False, "Document")
+                End Using
+            Else
+                Response.Write(resultStr)
             End If
-        Catch ex As Exception
-
+        Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
+            Diagnostics.Trace.TraceError(ex.ToString())
+            Response.StatusCode = 500
+            Response.Write("The report could not be made.")
+        Finally
+            objCnn.Close()
         End Try
 
     End Sub
@@ -215,6 +222,7 @@ Partial Class Inventory_Report_CRReportTransferWithCostDocument
         If (ClsWebInventory.Vendors.VendorInfo(objDB, objCnn, docData.VendorID, 2, venData, strResultText)) Then
             dr("VendorCode") = venData.VendorCode
             dr("VendorName") = venData.VendorName
+            strAddress = strAddress & "  " & venData.VendorAddress1.Replace(";", " ")
             strAddress = strAddress & "  " & venData.VendorAddress2.Replace(";", " ")
             strAddress = strAddress & "  " & venData.VendorCity.Replace(";", " ")
             strAddress = strAddress & "  " & venData.VendorProvinceName.Replace(";", " ")
