@@ -92,8 +92,7 @@ Partial Class Inventory_Report_CRReportTransferWithCostDocument
             objInv = New POSInventoryPOROModule.POSInventoryPOROModule(objDB, objCnn, staffID, InvId, langID)
             If LoadNewDocument(Request.QueryString("DocumentShopID"), Request.QueryString("DocumentID"), 0, 0, resultStr) = True Then
 
-                Dim CrDS As DataSet
-                CrDS = GenarateDataset()
+                Dim CrDS As DataSet = GenarateDataset()
 
                 Using rpt As New CrystalDecisions.CrystalReports.Engine.ReportDocument()
                     Me.CrReport.Visible = False
@@ -328,11 +327,11 @@ Partial Class Inventory_Report_CRReportTransferWithCostDocument
             For i As Integer = 0 To docData.DocDetailList.Count - 1
                 dr = dtDetail.NewRow()
                 dr("No") = i + 1
-                dr("MaterialCode") = docData.DocDetailList.Item(i).MaterialCode.ToString
-                dr("MaterialName") = docData.DocDetailList.Item(i).MaterialName.ToString
+                dr("MaterialCode") = docData.DocDetailList.Item(i).MaterialCode
+                dr("MaterialName") = docData.DocDetailList.Item(i).MaterialName
                 dr("Amount") = docData.DocDetailList.Item(i).Amount
                 dr("PricePerUnit") = docData.DocDetailList.Item(i).PricePerUnit
-                dr("UnitName") = docData.DocDetailList.Item(i).UnitName.ToString
+                dr("UnitName") = docData.DocDetailList.Item(i).UnitName
                 dr("MaterialDiscount") = docData.DocDetailList.Item(i).MaterialDiscount
                 dr("MaterialVAT") = docData.DocDetailList.Item(i).MaterialVAT
 
