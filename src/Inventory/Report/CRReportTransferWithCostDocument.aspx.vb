@@ -392,20 +392,20 @@ Partial Class Inventory_Report_CRReportTransferWithCostDocument
     End Function
 
     Function ShowStatusName(ByVal statusID As Integer) As String
-        Dim htmlText_Body As String = ""
+        Dim statusName As String = ""
         Try
             Dim li As List(Of ClsWebInventory.ListItem_Data) = ClsWebInventory.Documents.Status(langID)
             If li.Count > 0 Then
                 For i As Integer = 0 To li.Count - 1
                     If li(i).Value = statusID Then
-                        htmlText_Body = li(i).Text
+                        statusName = li(i).Text
                     End If
                 Next
             End If
         Catch ex As Exception
 
         End Try
-        Return htmlText_Body
+        Return statusName
     End Function
 
 End Class
